@@ -24,13 +24,42 @@
 enum { ERR_HANDLE = 1, ERR_PARAM, ERR_STATE, ERR_TIMEOUT, ERR_ADDRESS, ERR_FILE };
 
 typedef struct {
+    int32_t ADMode, FirstChannel, LastChannel, Frequency, GroupInterval, LoopsOfGroup, InputRange,
+        TriggerMode, TriggerType, TriggerDir, ClockSource, bClockOutput, TimeoutForNpt;
+} PARA_AD;
+
+typedef struct {
+    int32_t bNotEmpty, bHalf, bDynamic_Overflow, bStatic_Overflow, bConverting, bTriggerFlag,
+        nTriggerPos, nRemainWords;
+} STATUS_AD;
+
+/* AD sampling as it runs in time: samples are produced when a call looks at the card. */
+typedef struct {
+    PARA_AD para;
+    int inited, running, triggered;
+    double t0;          /* when the current rate took effect */
+    int64_t produced;   /* samples produced since t0 */
+    int64_t scan;       /* samples produced since Start, for the channel order */
+    uint16_t fifo[FIFO_WORDS];
+    int head, count, trigger_pos, static_overflow;
+} AD;
+
+typedef struct {
     int handles;        /* open handles on this card */
+    AD pro;
 } Card;
 
 static Card cards[MAX_CARDS];
 static int handle_card[MAX_HANDLES + 1]; /* handle n -> card + 1, 0 when closed */
 static struct { char func[64]; uint32_t code; char msg[160]; } errors[MAX_ERRORS];
 static struct { int used, signaled; } events[MAX_EVENTS];
+
+static double now(void)
+{
+    struct timespec ts;
+    clock_gettime(CLOCK_MONOTONIC, &ts);
+    return ts.tv_sec + ts.tv_nsec / 1e9;
+}
 
 static int fail(const char *func, uint32_t code, const char *fmt, ...)
 {
@@ -131,6 +160,7 @@ int PCI8606_ListDeviceDlg(void *hDevice)
 int PCI8606_ReleaseDevice(void *hDevice)
 {
     CARD("PCI8606_ReleaseDevice");
+    c->pro.running = 0;
     c->handles--;
     handle_card[(intptr_t)hDevice] = 0;
     return 1;
@@ -181,5 +211,176 @@ int PCI8606_ReleaseSystemEvent(void *hEvent)
     if (i < 0)
         return fail("PCI8606_ReleaseSystemEvent", ERR_HANDLE, "event %ld was never given", (long)(intptr_t)hEvent);
     events[i].used = 0;
+    return 1;
+}
+
+/* ---- 2. AD sampling without DMA ---- */
+
+static int check_para_ad(const PARA_AD *p, const char *func)
+{
+    if (p->ADMode < 0 || p->ADMode > 1) return fail(func, ERR_PARAM, "ADMode %d is not valid", p->ADMode);
+    if (p->FirstChannel < 0 || p->FirstChannel > p->LastChannel || p->LastChannel > 7)
+        return fail(func, ERR_PARAM, "channels %d to %d are not 0 <= first <= last <= 7", p->FirstChannel, p->LastChannel);
+    if (p->Frequency <= 0) return fail(func, ERR_PARAM, "Frequency %d is not above 0", p->Frequency);
+    if (p->InputRange < 0 || p->InputRange > 7) return fail(func, ERR_PARAM, "InputRange %d is not valid", p->InputRange);
+    if (p->TriggerMode < 0 || p->TriggerMode > 1 || p->TriggerType < 0 || p->TriggerType > 1 ||
+        p->TriggerDir < 0 || p->TriggerDir > 2)
+        return fail(func, ERR_PARAM, "trigger mode, type or direction is not valid");
+    if (p->ClockSource < 0 || p->ClockSource > 1 || p->bClockOutput < 0 || p->bClockOutput > 1)
+        return fail(func, ERR_PARAM, "ClockSource or bClockOutput is not valid");
+    return 1;
+}
+
+/* The 12-bit offset-binary code of a channel's voltage (PCI8606_AI_MV) in a range. */
+static uint16_t sample(int channel, int range)
+{
+    const char *s = getenv("PCI8606_AI_MV");
+    double mv = 0, span = range < 4 ? 20000 >> range : 10000 >> (range - 4);
+    double low = range < 4 ? -span / 2 : 0, code;
+    int i;
+    for (i = 0; s && *s && i < channel; i++) {
+        s = strchr(s, ',');
+        if (s) s++;
+    }
+    if (s && *s && *s != ',') mv = strtod(s, NULL);
+    code = (mv - low) * 4096 / span;
+    return code < 0 ? 0 : code > 4095 ? 4095 : (uint16_t)code;
+}
+
+static void start_ad(AD *a)
+{
+    a->running = 1;
+    a->triggered = a->para.TriggerMode == 0;
+    a->head = a->count = a->static_overflow = a->trigger_pos = 0;
+    a->produced = a->scan = 0;
+    a->t0 = now();
+}
+
+/* Produces the samples due since the last look: into the FIFO, or as counted DMA words. */
+static int64_t advance(AD *a, int to_fifo)
+{
+    int64_t due, i;
+    int n = a->para.LastChannel - a->para.FirstChannel + 1;
+    if (!a->running || !a->triggered) return 0;
+    due = (int64_t)((now() - a->t0) * a->para.Frequency) - a->produced;
+    a->produced += due;
+    for (i = 0; to_fifo && i < due; i++, a->scan++) {
+        if (a->count == FIFO_WORDS) {
+            a->static_overflow = 1;
+            continue;
+        }
+        a->fifo[(a->head + a->count++) % FIFO_WORDS] =
+            sample(a->para.FirstChannel + (int)(a->scan % n), a->para.InputRange);
+    }
+    return due;
+}
+
+static int read_fifo(AD *a, int16_t *buf, int words)
+{
+    int i;
+    for (i = 0; i < words; i++) {
+        buf[i] = (int16_t)a->fifo[a->head];
+        a->head = (a->head + 1) % FIFO_WORDS;
+    }
+    a->count -= words;
+    return words;
+}
+
+int PCI8606_InitDeviceProAD(void *hDevice, PARA_AD *pADPara)
+{
+    CARD("PCI8606_InitDeviceProAD");
+    if (!check_para_ad(pADPara, "PCI8606_InitDeviceProAD")) return 0;
+    memset(&c->pro, 0, sizeof c->pro);
+    c->pro.para = *pADPara;
+    c->pro.inited = 1;
+    return 1;
+}
+
+int PCI8606_StartDeviceProAD(void *hDevice)
+{
+    CARD("PCI8606_StartDeviceProAD");
+    if (!c->pro.inited) return fail("PCI8606_StartDeviceProAD", ERR_STATE, "AD is not initialised");
+    start_ad(&c->pro);
+    return 1;
+}
+
+int PCI8606_SetDevFrequencyAD(void *hDevice, int nFrequency)
+{
+    AD *a;
+    CARD("PCI8606_SetDevFrequencyAD");
+    if (nFrequency <= 0) return fail("PCI8606_SetDevFrequencyAD", ERR_PARAM, "frequency %d is not above 0", nFrequency);
+    a = &c->pro;
+    advance(a, 1);
+    a->para.Frequency = nFrequency;
+    a->t0 = now();
+    a->produced = 0;
+    return 1;
+}
+
+int PCI8606_GetDevTriggerPos(void *hDevice, uint32_t *nTriggerPos)
+{
+    CARD("PCI8606_GetDevTriggerPos");
+    *nTriggerPos = (uint32_t)c->pro.trigger_pos;
+    return 1;
+}
+
+int PCI8606_ReadDeviceProAD_Npt(void *hDevice, int16_t *ADBuffer, int nReadSizeWords, int32_t *nRetSizeWords)
+{
+    const char *func = "PCI8606_ReadDeviceProAD_Npt";
+    double deadline;
+    CARD(func);
+    *nRetSizeWords = 0;
+    if (!c->pro.running) return fail(func, ERR_STATE, "AD is not started");
+    if (nReadSizeWords <= 0) return fail(func, ERR_PARAM, "nReadSizeWords %d is not above 0", nReadSizeWords);
+    deadline = now() + c->pro.para.TimeoutForNpt * 100e-6;
+    for (advance(&c->pro, 1); !c->pro.count && now() < deadline; advance(&c->pro, 1))
+        usleep(100);
+    if (!c->pro.count) return fail(func, ERR_TIMEOUT, "no sample came in time");
+    *nRetSizeWords = read_fifo(&c->pro, ADBuffer, nReadSizeWords < c->pro.count ? nReadSizeWords : c->pro.count);
+    return 1;
+}
+
+int PCI8606_ReadDeviceProAD_Half(void *hDevice, int16_t *ADBuffer, int nReadSizeWords, int32_t *nRetSizeWords)
+{
+    const char *func = "PCI8606_ReadDeviceProAD_Half";
+    CARD(func);
+    *nRetSizeWords = 0;
+    if (!c->pro.running) return fail(func, ERR_STATE, "AD is not started");
+    if (nReadSizeWords <= 0 || nReadSizeWords > FIFO_WORDS / 2)
+        return fail(func, ERR_PARAM, "nReadSizeWords %d is not 1 to 2048", nReadSizeWords);
+    advance(&c->pro, 1);
+    if (c->pro.count < FIFO_WORDS / 2) return fail(func, ERR_STATE, "the FIFO is not half full");
+    *nRetSizeWords = read_fifo(&c->pro, ADBuffer, nReadSizeWords);
+    return 1;
+}
+
+int PCI8606_GetDevStatusProAD(void *hDevice, STATUS_AD *pADStatus)
+{
+    AD *a;
+    CARD("PCI8606_GetDevStatusProAD");
+    a = &c->pro;
+    advance(a, 1);
+    pADStatus->bNotEmpty = a->count > 0;
+    pADStatus->bHalf = a->count >= FIFO_WORDS / 2;
+    pADStatus->bDynamic_Overflow = a->count == FIFO_WORDS;
+    pADStatus->bStatic_Overflow = a->static_overflow;
+    pADStatus->bConverting = a->running && a->triggered;
+    pADStatus->bTriggerFlag = a->running && a->triggered;
+    pADStatus->nTriggerPos = a->trigger_pos;
+    pADStatus->nRemainWords = a->count;
+    return 1;
+}
+
+int PCI8606_StopDeviceProAD(void *hDevice)
+{
+    CARD("PCI8606_StopDeviceProAD");
+    c->pro.running = c->pro.static_overflow = 0;
+    return 1;
+}
+
+int PCI8606_ReleaseDeviceProAD(void *hDevice)
+{
+    CARD("PCI8606_ReleaseDeviceProAD");
+    memset(&c->pro, 0, sizeof c->pro);
     return 1;
 }
