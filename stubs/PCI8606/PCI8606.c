@@ -45,8 +45,22 @@ typedef struct {
 } AD;
 
 typedef struct {
+    int32_t iCurSegmentID, bSegmentSts[MAX_SEGMENTS], bBufferOverflow;
+} STATUS_DMA;
+
+/* DMA sampling: the AD's words fill the segments in turn. */
+typedef struct {
+    AD ad;
+    void *event;
+    int seg_count, seg_size;
+    int64_t words, segs_done;
+    STATUS_DMA status;
+} DMA;
+
+typedef struct {
     int handles;        /* open handles on this card */
     AD pro;
+    DMA dma;
 } Card;
 
 static Card cards[MAX_CARDS];
@@ -60,6 +74,8 @@ static double now(void)
     clock_gettime(CLOCK_MONOTONIC, &ts);
     return ts.tv_sec + ts.tv_nsec / 1e9;
 }
+
+static void dma_update(DMA *d);
 
 static int fail(const char *func, uint32_t code, const char *fmt, ...)
 {
@@ -160,7 +176,7 @@ int PCI8606_ListDeviceDlg(void *hDevice)
 int PCI8606_ReleaseDevice(void *hDevice)
 {
     CARD("PCI8606_ReleaseDevice");
-    c->pro.running = 0;
+    c->pro.running = c->dma.ad.running = 0;
     c->handles--;
     handle_card[(intptr_t)hDevice] = 0;
     return 1;
@@ -309,8 +325,13 @@ int PCI8606_SetDevFrequencyAD(void *hDevice, int nFrequency)
     AD *a;
     CARD("PCI8606_SetDevFrequencyAD");
     if (nFrequency <= 0) return fail("PCI8606_SetDevFrequencyAD", ERR_PARAM, "frequency %d is not above 0", nFrequency);
-    a = &c->pro;
-    advance(a, 1);
+    if (c->dma.ad.running) {
+        dma_update(&c->dma);
+        a = &c->dma.ad;
+    } else {
+        advance(&c->pro, 1);
+        a = &c->pro;
+    }
     a->para.Frequency = nFrequency;
     a->t0 = now();
     a->produced = 0;
@@ -382,5 +403,83 @@ int PCI8606_ReleaseDeviceProAD(void *hDevice)
 {
     CARD("PCI8606_ReleaseDeviceProAD");
     memset(&c->pro, 0, sizeof c->pro);
+    return 1;
+}
+
+/* ---- 3. AD sampling with DMA ---- */
+
+/* Fills the segments that the words produced since the last look complete. */
+static void dma_update(DMA *d)
+{
+    int seg;
+    d->words += advance(&d->ad, 0);
+    for (; d->segs_done < d->words / d->seg_size; d->segs_done++) {
+        seg = (int)(d->segs_done % d->seg_count);
+        if (d->status.bSegmentSts[seg]) d->status.bBufferOverflow = 1;
+        d->status.bSegmentSts[seg] = 1;
+        if (event_index(d->event) >= 0) events[event_index(d->event)].signaled = 1;
+    }
+    d->status.iCurSegmentID = (int)(d->segs_done % d->seg_count);
+}
+
+int PCI8606_InitDeviceDmaAD(void *hDevice, void **hDmaEvent, int16_t ADBuffer, int nReadSizeWords,
+                            int nSegmentCount, int nSegmentSizeWords, PARA_AD *pADPara)
+{
+    const char *func = "PCI8606_InitDeviceDmaAD";
+    CARD(func);
+    if (!check_para_ad(pADPara, func)) return 0;
+    if (nSegmentCount < 1 || nSegmentCount > MAX_SEGMENTS)
+        return fail(func, ERR_PARAM, "nSegmentCount %d is not 1 to %d", nSegmentCount, MAX_SEGMENTS);
+    if (nSegmentSizeWords <= 0) return fail(func, ERR_PARAM, "nSegmentSizeWords %d is not above 0", nSegmentSizeWords);
+    memset(&c->dma, 0, sizeof c->dma);
+    c->dma.ad.para = *pADPara;
+    c->dma.ad.inited = 1;
+    c->dma.event = *hDmaEvent;
+    c->dma.seg_count = nSegmentCount;
+    c->dma.seg_size = nSegmentSizeWords;
+    return 1;
+}
+
+int PCI8606_StartDeviceDmaAD(void *hDevice)
+{
+    CARD("PCI8606_StartDeviceDmaAD");
+    if (!c->dma.ad.inited) return fail("PCI8606_StartDeviceDmaAD", ERR_STATE, "DMA AD is not initialised");
+    start_ad(&c->dma.ad);
+    c->dma.words = c->dma.segs_done = 0;
+    memset(&c->dma.status, 0, sizeof c->dma.status);
+    return 1;
+}
+
+int PCI8606_GetDevStatusDmaAD(void *hDevice, STATUS_DMA *pDMAStatus)
+{
+    CARD("PCI8606_GetDevStatusDmaAD");
+    if (!c->dma.ad.inited) return fail("PCI8606_GetDevStatusDmaAD", ERR_STATE, "DMA AD is not initialised");
+    dma_update(&c->dma);
+    *pDMAStatus = c->dma.status;
+    return 1;
+}
+
+int PCI8606_SetDevStatusDmaAD(void *hDevice, int iClrBufferID)
+{
+    CARD("PCI8606_SetDevStatusDmaAD");
+    if (iClrBufferID < 0 || iClrBufferID >= c->dma.seg_count)
+        return fail("PCI8606_SetDevStatusDmaAD", ERR_PARAM, "segment %d is not 0 to %d", iClrBufferID, c->dma.seg_count - 1);
+    dma_update(&c->dma);
+    c->dma.status.bSegmentSts[iClrBufferID] = 0;
+    return 1;
+}
+
+int PCI8606_StopDeviceDmaAD(void *hDevice)
+{
+    CARD("PCI8606_StopDeviceDmaAD");
+    if (c->dma.ad.inited) dma_update(&c->dma);
+    c->dma.ad.running = 0;
+    return 1;
+}
+
+int PCI8606_ReleaseDeviceDmaAD(void *hDevice)
+{
+    CARD("PCI8606_ReleaseDeviceDmaAD");
+    memset(&c->dma, 0, sizeof c->dma);
     return 1;
 }
