@@ -483,3 +483,123 @@ int PCI8606_ReleaseDeviceDmaAD(void *hDevice)
     memset(&c->dma, 0, sizeof c->dma);
     return 1;
 }
+
+/* ---- 4. Saved parameters: name=value lines in a file per card ---- */
+
+static const char *const AD_FIELDS[13] = {
+    "ADMode", "FirstChannel", "LastChannel", "Frequency", "GroupInterval", "LoopsOfGroup", "InputRange",
+    "TriggerMode", "TriggerType", "TriggerDir", "ClockSource", "bClockOutput", "TimeoutForNpt"};
+static const PARA_AD AD_DEFAULTS = {0, 0, 7, 100000, 50, 1, 0, 0, 0, 0, 0, 0, 1000};
+
+static void para_path(Card *c, char *path, size_t size)
+{
+    const char *dir = getenv("PCI8606_PARA_DIR");
+    snprintf(path, size, "%s/PCI8606-%d.ini", dir && *dir ? dir : ".", (int)(c - cards));
+}
+
+/* Copies the saved text of name into value (256 chars); 0 where nothing is saved. */
+static int para_get(Card *c, const char *name, char *value)
+{
+    char path[4096], line[512];
+    size_t n = strlen(name);
+    int found = 0;
+    FILE *f;
+    para_path(c, path, sizeof path);
+    if (!(f = fopen(path, "r"))) return 0;
+    while (fgets(line, sizeof line, f))
+        if (strncmp(line, name, n) == 0 && line[n] == '=') {
+            line[strcspn(line, "\n")] = 0;
+            snprintf(value, 256, "%s", line + n + 1);
+            found = 1;
+        }
+    fclose(f);
+    return found;
+}
+
+static int para_set(Card *c, const char *name, const char *value, const char *func)
+{
+    char path[4096], line[512], *kept = NULL;
+    size_t n = strlen(name), len = 0;
+    FILE *f;
+    para_path(c, path, sizeof path);
+    if ((f = fopen(path, "r"))) {
+        while (fgets(line, sizeof line, f))
+            if (!(strncmp(line, name, n) == 0 && line[n] == '=')) {
+                kept = realloc(kept, len + strlen(line) + 1);
+                strcpy(kept + len, line);
+                len += strlen(line);
+            }
+        fclose(f);
+    }
+    if (!(f = fopen(path, "w"))) {
+        free(kept);
+        return fail(func, ERR_FILE, "cannot write %s", path);
+    }
+    fprintf(f, "%.*s%s=%s\n", (int)len, kept ? kept : "", name, value);
+    fclose(f);
+    free(kept);
+    return 1;
+}
+
+static int save_para_ad(Card *c, const PARA_AD *p, const char *func)
+{
+    char value[16];
+    int i;
+    for (i = 0; i < 13; i++) {
+        snprintf(value, sizeof value, "%d", ((const int32_t *)p)[i]);
+        if (!para_set(c, AD_FIELDS[i], value, func)) return 0;
+    }
+    return 1;
+}
+
+int PCI8606_SaveParaAD(void *hDevice, PARA_AD *pADPara)
+{
+    CARD("PCI8606_SaveParaAD");
+    return save_para_ad(c, pADPara, "PCI8606_SaveParaAD");
+}
+
+int PCI8606_LoadParaAD(void *hDevice, PARA_AD *pADPara)
+{
+    char value[256];
+    int i;
+    CARD("PCI8606_LoadParaAD");
+    for (i = 0; i < 13; i++)
+        ((int32_t *)pADPara)[i] = para_get(c, AD_FIELDS[i], value) ? atoi(value) : ((const int32_t *)&AD_DEFAULTS)[i];
+    return 1;
+}
+
+int PCI8606_ResetParaAD(void *hDevice, PARA_AD *pADPara)
+{
+    CARD("PCI8606_ResetParaAD");
+    *pADPara = AD_DEFAULTS;
+    return save_para_ad(c, pADPara, "PCI8606_ResetParaAD");
+}
+
+int PCI8606_SaveParaInt(void *hDevice, const char *strParaName, int nValue)
+{
+    char value[16];
+    CARD("PCI8606_SaveParaInt");
+    snprintf(value, sizeof value, "%d", nValue);
+    return para_set(c, strParaName, value, "PCI8606_SaveParaInt");
+}
+
+int PCI8606_LoadParaInt(void *hDevice, const char *strParaName, int nDefaultVal)
+{
+    char value[256];
+    CARD("PCI8606_LoadParaInt");
+    return para_get(c, strParaName, value) ? atoi(value) : nDefaultVal;
+}
+
+int PCI8606_SaveParaString(void *hDevice, const char *strParaName, const char *strParaVal)
+{
+    CARD("PCI8606_SaveParaString");
+    return para_set(c, strParaName, strParaVal, "PCI8606_SaveParaString");
+}
+
+int PCI8606_LoadParaString(void *hDevice, const char *strParaName, char *strParaVal, const char *strDefaultVal)
+{
+    char value[256];
+    CARD("PCI8606_LoadParaString");
+    put_text(strParaVal, para_get(c, strParaName, value) ? value : strDefaultVal);
+    return 1;
+}
