@@ -58,9 +58,25 @@ typedef struct {
 } DMA;
 
 typedef struct {
+    int32_t FunctionMode, ClockSource, GateMode, bEnableBuffer, OutputDir, bCoutinue, OutputType;
+} PARA_CNT;
+
+/* The counter/timer: the count moves from the loaded value as the local clock runs. */
+typedef struct {
+    PARA_CNT para;
+    int inited, loaded;
+    double t0;
+    uint32_t count, width;
+    int64_t wraps;      /* wraps seen since t0 */
+    int32_t overflow, refresh, lost;
+} CNT;
+
+typedef struct {
     int handles;        /* open handles on this card */
     AD pro;
     DMA dma;
+    CNT cnt;
+    double lclk_hz;
 } Card;
 
 static Card cards[MAX_CARDS];
@@ -601,5 +617,101 @@ int PCI8606_LoadParaString(void *hDevice, const char *strParaName, char *strPara
     char value[256];
     CARD("PCI8606_LoadParaString");
     put_text(strParaVal, para_get(c, strParaName, value) ? value : strDefaultVal);
+    return 1;
+}
+
+/* ---- 5. Counter/timer ---- */
+
+static uint32_t cnt_now(Card *c)
+{
+    CNT *t = &c->cnt;
+    int64_t ticks, wraps;
+    if (!t->loaded || t->para.ClockSource != 0 || t->para.GateMode != 0) return t->count;
+    ticks = (int64_t)((now() - t->t0) * c->lclk_hz);
+    if (t->para.FunctionMode == 1)
+        wraps = ticks > t->count ? (ticks - t->count - 1) / 0x100000000LL + 1 : 0;
+    else
+        wraps = (t->count + ticks) / 0x100000000LL;
+    if (wraps > t->wraps) t->overflow = 1, t->wraps = wraps;
+    return (uint32_t)(t->para.FunctionMode == 1 ? t->count - ticks : t->count + ticks);
+}
+
+int PCI8606_InitDeviceCNT(void *hDevice, PARA_CNT *pCNTPara)
+{
+    PARA_CNT *p = pCNTPara;
+    CARD("PCI8606_InitDeviceCNT");
+    if (p->FunctionMode < 0 || p->FunctionMode > 1 || p->ClockSource < 0 || p->ClockSource > 1 ||
+        p->GateMode < 0 || p->GateMode > 8 || p->OutputDir < 0 || p->OutputDir > 1 ||
+        p->OutputType < 0 || p->OutputType > 1)
+        return fail("PCI8606_InitDeviceCNT", ERR_PARAM, "mode %d, clock %d, gate %d, output %d/%d is not valid",
+                    p->FunctionMode, p->ClockSource, p->GateMode, p->OutputDir, p->OutputType);
+    memset(&c->cnt, 0, sizeof c->cnt);
+    c->cnt.para = *p;
+    c->cnt.inited = 1;
+    return 1;
+}
+
+uint32_t PCI8606_SetLCLKFreqCNT(void *hDevice, double Frequency)
+{
+    CARD("PCI8606_SetLCLKFreqCNT");
+    if (!(Frequency > 0)) return fail("PCI8606_SetLCLKFreqCNT", ERR_PARAM, "frequency %g is not above 0", Frequency);
+    c->cnt.count = cnt_now(c);
+    c->cnt.t0 = now();
+    c->cnt.wraps = 0;
+    c->lclk_hz = Frequency;
+    return 1;
+}
+
+int PCI8606_SetDeviceCNT(void *hDevice, uint32_t CNTVal, uint32_t WidthVal)
+{
+    CNT *t;
+    CARD("PCI8606_SetDeviceCNT");
+    t = &c->cnt;
+    if (!t->inited) return fail("PCI8606_SetDeviceCNT", ERR_STATE, "the counter is not initialised");
+    if (t->para.bEnableBuffer) {
+        if (t->refresh) t->lost = 1;
+        t->refresh = 1;
+    }
+    t->count = CNTVal;
+    t->width = WidthVal;
+    t->t0 = now();
+    t->wraps = 0;
+    t->loaded = 1;
+    return 1;
+}
+
+uint32_t PCI8606_GetDeviceCNT(void *hDevice, uint32_t *pCNTVal, uint32_t *pWidthVal)
+{
+    CARD("PCI8606_GetDeviceCNT");
+    if (!c->cnt.inited) return fail("PCI8606_GetDeviceCNT", ERR_STATE, "the counter is not initialised");
+    *pCNTVal = cnt_now(c);
+    *pWidthVal = c->cnt.width;
+    return 1;
+}
+
+int PCI8606_GetDevStatusCNT(void *hDevice, int32_t *bOverflow, int32_t *bBufferRefresh, int32_t *bBufferLost)
+{
+    CARD("PCI8606_GetDevStatusCNT");
+    cnt_now(c);
+    *bOverflow = c->cnt.overflow;
+    *bBufferRefresh = c->cnt.refresh;
+    *bBufferLost = c->cnt.lost;
+    return 1;
+}
+
+int PCI8606_ClrDevStatusCNT(void *hDevice, int32_t bClrOverflow, int32_t bClrBufferRefresh, int32_t bClrBufferLost)
+{
+    CARD("PCI8606_ClrDevStatusCNT");
+    cnt_now(c);
+    if (bClrOverflow) c->cnt.overflow = 0;
+    if (bClrBufferRefresh) c->cnt.refresh = 0;
+    if (bClrBufferLost) c->cnt.lost = 0;
+    return 1;
+}
+
+int PCI8606_ReleaseDeviceCNT(void *hDevice)
+{
+    CARD("PCI8606_ReleaseDeviceCNT");
+    memset(&c->cnt, 0, sizeof c->cnt);
     return 1;
 }
