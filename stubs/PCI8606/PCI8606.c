@@ -77,6 +77,8 @@ typedef struct {
     DMA dma;
     CNT cnt;
     double lclk_hz;
+    uint8_t do_lines;
+    uint8_t regs[6][BLOCK_BYTES];
 } Card;
 
 static Card cards[MAX_CARDS];
@@ -715,3 +717,115 @@ int PCI8606_ReleaseDeviceCNT(void *hDevice)
     memset(&c->cnt, 0, sizeof c->cnt);
     return 1;
 }
+
+/* ---- 6. Digital I/O: the DO lines are wired to the DI lines ---- */
+
+int PCI8606_GetDeviceDI(void *hDevice, uint8_t *bDISts)
+{
+    CARD("PCI8606_GetDeviceDI");
+    *bDISts = c->do_lines;
+    return 1;
+}
+
+int PCI8606_SetDeviceDO(void *hDevice, uint8_t *bDOSts)
+{
+    CARD("PCI8606_SetDeviceDO");
+    c->do_lines = *bDOSts;
+    return 1;
+}
+
+int PCI8606_RetDeviceDO(void *hDevice, uint8_t *bDOSts)
+{
+    CARD("PCI8606_RetDeviceDO");
+    *bDOSts = c->do_lines;
+    return 1;
+}
+
+/* ---- 7. Registers and ports ---- */
+
+#define LINEAR_BASE 0x10000000    /* card k's register block r stands at LINEAR_BASE + (6k + r) * BLOCK_STRIDE */
+#define BLOCK_STRIDE 0x10000
+#define PCI_BAR(k) (0x60000000 + (k) * 0x100000)
+
+static uint8_t ports[65536];
+
+int PCI8606_GetDeviceBar(void *hDevice, int32_t *pulPCIBar)
+{
+    CARD("PCI8606_GetDeviceBar");
+    *pulPCIBar = PCI_BAR((int)(c - cards));
+    return 1;
+}
+
+int PCI8606_GetDeviceAddr(void *hDevice, int32_t *LinearAddr, int32_t *PhysAddr, int RegisterID)
+{
+    int k;
+    CARD("PCI8606_GetDeviceAddr");
+    if (RegisterID < 0 || RegisterID > 5) return fail("PCI8606_GetDeviceAddr", ERR_PARAM, "RegisterID %d is not 0 to 5", RegisterID);
+    k = (int)(c - cards);
+    *LinearAddr = LINEAR_BASE + (6 * k + RegisterID) * BLOCK_STRIDE;
+    *PhysAddr = PCI_BAR(k) + RegisterID * BLOCK_BYTES;
+    return 1;
+}
+
+/* The bytes at LinearAddr + OffsetBytes, inside one of the card's register blocks. */
+static uint8_t *reg_at(void *hDevice, int32_t LinearAddr, int32_t OffsetBytes, int size, const char *func)
+{
+    int64_t rel, r, in;
+    CARD(func);
+    rel = (int64_t)LinearAddr + OffsetBytes - LINEAR_BASE - (int64_t)(c - cards) * 6 * BLOCK_STRIDE;
+    r = rel >= 0 ? rel / BLOCK_STRIDE : -1;
+    in = rel - r * BLOCK_STRIDE;
+    if (r < 0 || r > 5 || in + size > BLOCK_BYTES)
+        return fail(func, ERR_ADDRESS, "0x%X + %d is outside the card's register blocks", LinearAddr, OffsetBytes), NULL;
+    return &c->regs[r][in];
+}
+
+static uint8_t *port_at(void *hDevice, int32_t nPort, int size, const char *func)
+{
+    CARD(func);
+    if (nPort < 0 || nPort + size > (int)sizeof ports)
+        return fail(func, ERR_ADDRESS, "port 0x%X is outside the I/O space", nPort), NULL;
+    return &ports[nPort];
+}
+
+/* Stores and loads little-endian. */
+static int put(uint8_t *p, uint32_t value, int size)
+{
+    int i;
+    for (i = 0; p && i < size; i++) p[i] = (uint8_t)(value >> 8 * i);
+    return p != NULL;
+}
+
+static uint32_t get(const uint8_t *p, int size)
+{
+    uint32_t value = 0;
+    int i;
+    for (i = 0; p && i < size; i++) value |= (uint32_t)p[i] << 8 * i;
+    return value;
+}
+
+#define REGISTER(type, size, Write, Read)                                                              \
+    int Write(void *hDevice, int32_t LinearAddr, int32_t OffsetBytes, type Value)                       \
+    {                                                                                                  \
+        return put(reg_at(hDevice, LinearAddr, OffsetBytes, size, #Write), (uint32_t)Value, size);    \
+    }                                                                                                  \
+    type Read(void *hDevice, int32_t LinearAddr, int32_t OffsetBytes)                                  \
+    {                                                                                                  \
+        return (type)get(reg_at(hDevice, LinearAddr, OffsetBytes, size, #Read), size);                \
+    }
+REGISTER(uint8_t, 1, PCI8606_WriteRegisterByte, PCI8606_ReadRegisterByte)
+REGISTER(int32_t, 2, PCI8606_WriteRegisterWord, PCI8606_ReadRegisterWord)
+REGISTER(int32_t, 4, PCI8606_WriteRegisterUInt32, PCI8606_ReadRegisterUInt32)
+
+#define PORT(type, size, Write, Read)                                                                  \
+    int Write(void *hDevice, int32_t nPort, type Value)                                                \
+    {                                                                                                  \
+        return put(port_at(hDevice, nPort, size, #Write), (uint32_t)Value, size);                      \
+    }                                                                                                  \
+    type Read(void *hDevice, int32_t nPort)                                                            \
+    {                                                                                                  \
+        return (type)get(port_at(hDevice, nPort, size, #Read), size);                                  \
+    }
+PORT(uint8_t, 1, PCI8606_WritePortByte, PCI8606_ReadPortByte)
+PORT(int32_t, 2, PCI8606_WritePortWord, PCI8606_ReadPortWord)
+PORT(int32_t, 4, PCI8606_WritePortUInt32, PCI8606_ReadPortUInt32)
