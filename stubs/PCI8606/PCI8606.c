@@ -41,7 +41,7 @@ typedef struct {
     int64_t produced;   /* samples produced since t0 */
     int64_t scan;       /* samples produced since Start, for the channel order */
     uint16_t fifo[FIFO_WORDS];
-    int head, count, trigger_pos, static_overflow;
+    int head, count, static_overflow;
 } AD;
 
 typedef struct {
@@ -285,7 +285,7 @@ static void start_ad(AD *a)
 {
     a->running = 1;
     a->triggered = a->para.TriggerMode == 0;
-    a->head = a->count = a->static_overflow = a->trigger_pos = 0;
+    a->head = a->count = a->static_overflow = 0;
     a->produced = a->scan = 0;
     a->t0 = now();
 }
@@ -359,7 +359,7 @@ int PCI8606_SetDevFrequencyAD(void *hDevice, int nFrequency)
 int PCI8606_GetDevTriggerPos(void *hDevice, uint32_t *nTriggerPos)
 {
     CARD("PCI8606_GetDevTriggerPos");
-    *nTriggerPos = (uint32_t)c->pro.trigger_pos;
+    *nTriggerPos = 0; /* the trigger comes at Start, when the FIFO is empty */
     return 1;
 }
 
@@ -405,7 +405,7 @@ int PCI8606_GetDevStatusProAD(void *hDevice, STATUS_AD *pADStatus)
     pADStatus->bStatic_Overflow = a->static_overflow;
     pADStatus->bConverting = a->running && a->triggered;
     pADStatus->bTriggerFlag = a->running && a->triggered;
-    pADStatus->nTriggerPos = a->trigger_pos;
+    pADStatus->nTriggerPos = 0;
     pADStatus->nRemainWords = a->count;
     return 1;
 }
@@ -429,13 +429,13 @@ int PCI8606_ReleaseDeviceProAD(void *hDevice)
 /* Fills the segments that the words produced since the last look complete. */
 static void dma_update(DMA *d)
 {
-    int seg;
+    int seg, e = event_index(d->event);
     d->words += advance(&d->ad, 0);
     for (; d->segs_done < d->words / d->seg_size; d->segs_done++) {
         seg = (int)(d->segs_done % d->seg_count);
         if (d->status.bSegmentSts[seg]) d->status.bBufferOverflow = 1;
         d->status.bSegmentSts[seg] = 1;
-        if (event_index(d->event) >= 0) events[event_index(d->event)].signaled = 1;
+        if (e >= 0) events[e].signaled = 1;
     }
     d->status.iCurSegmentID = (int)(d->segs_done % d->seg_count);
 }
