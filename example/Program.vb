@@ -4,12 +4,11 @@
 ''' </summary>
 Module Program
     Sub Main()
-        Dim card As Integer = PCI8606_CreateDevice(IntPtr.Zero)
-        If card = -1 Then
+        Dim hDevice As IntPtr = PCI8606_CreateDevice(IntPtr.Zero)
+        If hDevice = New IntPtr(-1) Then
             Report("PCI8606_CreateDevice")
             Return
         End If
-        Dim hDevice As New IntPtr(card)
 
         Dim para As New PCI8606_PARA_AD With {
             .ADMode = PCI8606_ADMODE_SEQUENCE, .FirstChannel = 0, .LastChannel = 3, .Frequency = 1000,

@@ -265,9 +265,9 @@ Module PCI8606
 #Region "Device Operate Function Declaration"
     '==========================================
 
-    Declare Function PCI8606_CreateDevice Lib "PCI8606" (ByVal DeviceLgcID As IntPtr) As Integer
+    Declare Function PCI8606_CreateDevice Lib "PCI8606" (ByVal DeviceLgcID As IntPtr) As IntPtr
 
-    Declare Function PCI8606_CreateDeviceEx Lib "PCI8606" (ByVal DevicePhysID As Integer) As Integer
+    Declare Function PCI8606_CreateDeviceEx Lib "PCI8606" (ByVal DevicePhysID As Integer) As IntPtr
 
     Declare Function PCI8606_GetDeviceCount Lib "PCI8606" (ByVal hDevice As IntPtr) As Integer
 
@@ -327,7 +327,11 @@ Module PCI8606
 #Region "AD Conversion DmaMode(based on dma) Operate Function Declaration"
     '================================================================================================================================
 
-    Declare Function PCI8606_InitDeviceDmaAD Lib "PCI8606" (ByVal DeviceLgcID As IntPtr, ByRef hDmaEvent As IntPtr, ByVal ADBuffer As Short, ByVal nReadSizeWords As Integer, ByVal nSegmentCount As Integer, ByVal nSegmentSizeWords As Integer, ByRef pADPara As PCI8606_PARA_AD) As Integer
+    ''' <summary>
+    ''' ADBuffer is the address of nReadSizeWords Shorts, which DMA fills after the call returns,
+    ''' so keep that memory pinned or unmanaged until PCI8606_ReleaseDeviceDmaAD.
+    ''' </summary>
+    Declare Function PCI8606_InitDeviceDmaAD Lib "PCI8606" (ByVal DeviceLgcID As IntPtr, ByRef hDmaEvent As IntPtr, ByVal ADBuffer As IntPtr, ByVal nReadSizeWords As Integer, ByVal nSegmentCount As Integer, ByVal nSegmentSizeWords As Integer, ByRef pADPara As PCI8606_PARA_AD) As Integer
 
     Declare Function PCI8606_StartDeviceDmaAD Lib "PCI8606" (ByVal DeviceLgcID As IntPtr) As Integer
 

@@ -5,9 +5,9 @@ Public Class CardTests
     Sub OpensListsAndReleasesTwoCards()
         Environment.SetEnvironmentVariable("PCI8606_DEVICES", "2")
         Try
-            Dim first As IntPtr = New IntPtr(PCI8606_CreateDevice(New IntPtr(0)))
-            Dim second As IntPtr = New IntPtr(PCI8606_CreateDevice(New IntPtr(1)))
-            Dim byPhysical As IntPtr = New IntPtr(PCI8606_CreateDeviceEx(1))
+            Dim first As IntPtr = PCI8606_CreateDevice(New IntPtr(0))
+            Dim second As IntPtr = PCI8606_CreateDevice(New IntPtr(1))
+            Dim byPhysical As IntPtr = PCI8606_CreateDeviceEx(1)
             Assert.True(first.ToInt32() > 0 AndAlso second.ToInt32() > 0 AndAlso byPhysical.ToInt32() > 0)
             Assert.Equal(2, PCI8606_GetDeviceCount(first))
 
@@ -31,7 +31,7 @@ Public Class CardTests
 
     <Fact>
     Sub MissingCardRecordsAnErrorUntilRemoved()
-        Assert.Equal(-1, PCI8606_CreateDevice(New IntPtr(1)))
+        Assert.Equal(New IntPtr(-1), PCI8606_CreateDevice(New IntPtr(1)))
         Dim msg As String = Space(256)
         Assert.NotEqual(0UI, PCI8606_GetLastErrorEx("PCI8606_CreateDevice", msg))
         Assert.Contains("no card has ID 1", LastErrorMessage("PCI8606_CreateDevice"))

@@ -3,9 +3,9 @@ Imports System.Threading
 ''' <summary>What the tests share: opening card 0, waiting on a condition, reading an error.</summary>
 Module Helpers
     Function OpenCard() As IntPtr
-        Dim h As Integer = PCI8606_CreateDevice(IntPtr.Zero)
-        If h <= 0 Then Throw New InvalidOperationException(LastErrorMessage("PCI8606_CreateDevice"))
-        Return New IntPtr(h)
+        Dim h As IntPtr = PCI8606_CreateDevice(IntPtr.Zero)
+        If h.ToInt64() <= 0 Then Throw New InvalidOperationException(LastErrorMessage("PCI8606_CreateDevice"))
+        Return h
     End Function
 
     ''' <summary>Waits up to ten seconds for the condition; never on exact timing.</summary>

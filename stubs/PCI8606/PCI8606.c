@@ -48,11 +48,12 @@ typedef struct {
     int32_t iCurSegmentID, bSegmentSts[MAX_SEGMENTS], bBufferOverflow;
 } STATUS_DMA;
 
-/* DMA sampling: the AD's words fill the segments in turn. */
+/* DMA sampling: the AD's words fill the segments of the caller's buffer in turn. */
 typedef struct {
     AD ad;
     void *event;
-    int seg_count, seg_size;
+    int16_t *buf;
+    int buf_words, seg_count, seg_size;
     int64_t words, segs_done;
     STATUS_DMA status;
 } DMA;
@@ -158,14 +159,14 @@ static int open_card(int id, const char *func)
     return fail(func, ERR_STATE, "no handle left"), -1;
 }
 
-int PCI8606_CreateDevice(void *DeviceLgcID)
+void *PCI8606_CreateDevice(void *DeviceLgcID)
 {
-    return open_card((int)(intptr_t)DeviceLgcID, "PCI8606_CreateDevice");
+    return (void *)(intptr_t)open_card((int)(intptr_t)DeviceLgcID, "PCI8606_CreateDevice");
 }
 
-int PCI8606_CreateDeviceEx(int DevicePhysID)
+void *PCI8606_CreateDeviceEx(int DevicePhysID)
 {
-    return open_card(DevicePhysID, "PCI8606_CreateDeviceEx");
+    return (void *)(intptr_t)open_card(DevicePhysID, "PCI8606_CreateDeviceEx");
 }
 
 int PCI8606_GetDeviceCount(void *hDevice)
@@ -426,11 +427,16 @@ int PCI8606_ReleaseDeviceProAD(void *hDevice)
 
 /* ---- 3. AD sampling with DMA ---- */
 
-/* Fills the segments that the words produced since the last look complete. */
+/* Writes the words produced since the last look into their segments, and marks those they complete. */
 static void dma_update(DMA *d)
 {
-    int seg, e = event_index(d->event);
-    d->words += advance(&d->ad, 0);
+    int seg, e = event_index(d->event), n = d->ad.para.LastChannel - d->ad.para.FirstChannel + 1;
+    int64_t due = advance(&d->ad, 0), at;
+    for (; due > 0; due--, d->words++) {
+        at = d->words % ((int64_t)d->seg_count * d->seg_size);
+        if (at < d->buf_words)
+            d->buf[at] = (int16_t)sample(d->ad.para.FirstChannel + (int)(d->words % n), d->ad.para.InputRange);
+    }
     for (; d->segs_done < d->words / d->seg_size; d->segs_done++) {
         seg = (int)(d->segs_done % d->seg_count);
         if (d->status.bSegmentSts[seg]) d->status.bBufferOverflow = 1;
@@ -440,7 +446,7 @@ static void dma_update(DMA *d)
     d->status.iCurSegmentID = (int)(d->segs_done % d->seg_count);
 }
 
-int PCI8606_InitDeviceDmaAD(void *hDevice, void **hDmaEvent, int16_t ADBuffer, int nReadSizeWords,
+int PCI8606_InitDeviceDmaAD(void *hDevice, void **hDmaEvent, int16_t *ADBuffer, int nReadSizeWords,
                             int nSegmentCount, int nSegmentSizeWords, PARA_AD *pADPara)
 {
     const char *func = "PCI8606_InitDeviceDmaAD";
@@ -453,6 +459,8 @@ int PCI8606_InitDeviceDmaAD(void *hDevice, void **hDmaEvent, int16_t ADBuffer, i
     c->dma.ad.para = *pADPara;
     c->dma.ad.inited = 1;
     c->dma.event = *hDmaEvent;
+    c->dma.buf = ADBuffer;
+    c->dma.buf_words = nReadSizeWords;
     c->dma.seg_count = nSegmentCount;
     c->dma.seg_size = nSegmentSizeWords;
     return 1;
