@@ -282,6 +282,13 @@ static uint16_t sample(int channel, int range)
     return code < 0 ? 0 : code > 4095 ? 4095 : (uint16_t)code;
 }
 
+/* Word i since Start, scanning FirstChannel to LastChannel in turn. */
+static uint16_t scan_sample(const AD *a, int64_t i)
+{
+    int n = a->para.LastChannel - a->para.FirstChannel + 1;
+    return sample(a->para.FirstChannel + (int)(i % n), a->para.InputRange);
+}
+
 static void start_ad(AD *a)
 {
     a->running = 1;
@@ -295,7 +302,6 @@ static void start_ad(AD *a)
 static int64_t advance(AD *a, int to_fifo)
 {
     int64_t due, i;
-    int n = a->para.LastChannel - a->para.FirstChannel + 1;
     if (!a->running || !a->triggered) return 0;
     due = (int64_t)((now() - a->t0) * a->para.Frequency) - a->produced;
     a->produced += due;
@@ -304,8 +310,7 @@ static int64_t advance(AD *a, int to_fifo)
             a->static_overflow = 1;
             continue;
         }
-        a->fifo[(a->head + a->count++) % FIFO_WORDS] =
-            sample(a->para.FirstChannel + (int)(a->scan % n), a->para.InputRange);
+        a->fifo[(a->head + a->count++) % FIFO_WORDS] = scan_sample(a, a->scan);
     }
     return due;
 }
@@ -430,12 +435,12 @@ int PCI8606_ReleaseDeviceProAD(void *hDevice)
 /* Writes the words produced since the last look into their segments, and marks those they complete. */
 static void dma_update(DMA *d)
 {
-    int seg, e = event_index(d->event), n = d->ad.para.LastChannel - d->ad.para.FirstChannel + 1;
+    int seg, e = event_index(d->event);
     int64_t due = advance(&d->ad, 0), at;
     for (; due > 0; due--, d->words++) {
         at = d->words % ((int64_t)d->seg_count * d->seg_size);
         if (at < d->buf_words)
-            d->buf[at] = (int16_t)sample(d->ad.para.FirstChannel + (int)(d->words % n), d->ad.para.InputRange);
+            d->buf[at] = (int16_t)scan_sample(&d->ad, d->words);
     }
     for (; d->segs_done < d->words / d->seg_size; d->segs_done++) {
         seg = (int)(d->segs_done % d->seg_count);
