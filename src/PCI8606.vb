@@ -281,9 +281,9 @@ Module PCI8606
 
     Declare Function PCI8606_ReleaseDevice Lib "PCI8606" (ByVal hDevice As IntPtr) As Integer
 
-    Declare Function PCI8606_SetDevFrequencyAD Lib "PCI8606" (ByVal DeviceLgcID As IntPtr, ByVal nFrequency As Integer) As Integer
+    Declare Function PCI8606_SetDevFrequencyAD Lib "PCI8606" (ByVal hDevice As IntPtr, ByVal nFrequency As Integer) As Integer
 
-    Declare Function PCI8606_GetDevTriggerPos Lib "PCI8606" (ByVal DeviceLgcID As IntPtr, ByRef nTriggerPos As UInteger) As Integer
+    Declare Function PCI8606_GetDevTriggerPos Lib "PCI8606" (ByVal hDevice As IntPtr, ByRef nTriggerPos As UInteger) As Integer
 
 
     '=================================================================
@@ -295,27 +295,27 @@ Module PCI8606
 #Region "AD Conversion ProMode(without dma) Operate Function Declaration"
     '===========================================================================================================================================
 
-    Declare Function PCI8606_InitDeviceProAD Lib "PCI8606" (ByVal DeviceLgcID As IntPtr, ByRef pADPara As PCI8606_PARA_AD) As Integer
+    Declare Function PCI8606_InitDeviceProAD Lib "PCI8606" (ByVal hDevice As IntPtr, ByRef pADPara As PCI8606_PARA_AD) As Integer
 
-    Declare Function PCI8606_StartDeviceProAD Lib "PCI8606" (ByVal DeviceLgcID As IntPtr) As Integer
+    Declare Function PCI8606_StartDeviceProAD Lib "PCI8606" (ByVal hDevice As IntPtr) As Integer
 
     ''' <summary>
     ''' ADBuffer is passed by reference, so the native side receives the address of one Short. Pass
     ''' the first element of a Short array that holds at least nReadSizeWords elements.
     ''' </summary>
-    Declare Function PCI8606_ReadDeviceProAD_Npt Lib "PCI8606" (ByVal DeviceLgcID As IntPtr, ByRef ADBuffer As Short, ByVal nReadSizeWords As Integer, ByRef nRetSizeWords As Integer) As Integer
+    Declare Function PCI8606_ReadDeviceProAD_Npt Lib "PCI8606" (ByVal hDevice As IntPtr, ByRef ADBuffer As Short, ByVal nReadSizeWords As Integer, ByRef nRetSizeWords As Integer) As Integer
 
-    Declare Function PCI8606_GetDevStatusProAD Lib "PCI8606" (ByVal DeviceLgcID As IntPtr, ByRef pADStatus As PCI8606_STATUS_AD) As Integer
+    Declare Function PCI8606_GetDevStatusProAD Lib "PCI8606" (ByVal hDevice As IntPtr, ByRef pADStatus As PCI8606_STATUS_AD) As Integer
 
     ''' <summary>
     ''' Same buffer rule as PCI8606_ReadDeviceProAD_Npt: pass the first element of a Short array of
     ''' at least nReadSizeWords elements.
     ''' </summary>
-    Declare Function PCI8606_ReadDeviceProAD_Half Lib "PCI8606" (ByVal DeviceLgcID As IntPtr, ByRef ADBuffer As Short, ByVal nReadSizeWords As Integer, ByRef nRetSizeWords As Integer) As Integer
+    Declare Function PCI8606_ReadDeviceProAD_Half Lib "PCI8606" (ByVal hDevice As IntPtr, ByRef ADBuffer As Short, ByVal nReadSizeWords As Integer, ByRef nRetSizeWords As Integer) As Integer
 
-    Declare Function PCI8606_StopDeviceProAD Lib "PCI8606" (ByVal DeviceLgcID As IntPtr) As Integer
+    Declare Function PCI8606_StopDeviceProAD Lib "PCI8606" (ByVal hDevice As IntPtr) As Integer
 
-    Declare Function PCI8606_ReleaseDeviceProAD Lib "PCI8606" (ByVal DeviceLgcID As IntPtr) As Integer
+    Declare Function PCI8606_ReleaseDeviceProAD Lib "PCI8606" (ByVal hDevice As IntPtr) As Integer
 
 
     '====================================================================================================================================
@@ -331,23 +331,23 @@ Module PCI8606
     ''' ADBuffer is the address of nReadSizeWords Shorts, which DMA fills after the call returns,
     ''' so keep that memory pinned or unmanaged until PCI8606_ReleaseDeviceDmaAD.
     ''' </summary>
-    Declare Function PCI8606_InitDeviceDmaAD Lib "PCI8606" (ByVal DeviceLgcID As IntPtr, ByRef hDmaEvent As IntPtr, ByVal ADBuffer As IntPtr, ByVal nReadSizeWords As Integer, ByVal nSegmentCount As Integer, ByVal nSegmentSizeWords As Integer, ByRef pADPara As PCI8606_PARA_AD) As Integer
+    Declare Function PCI8606_InitDeviceDmaAD Lib "PCI8606" (ByVal hDevice As IntPtr, ByRef hDmaEvent As IntPtr, ByVal ADBuffer As IntPtr, ByVal nReadSizeWords As Integer, ByVal nSegmentCount As Integer, ByVal nSegmentSizeWords As Integer, ByRef pADPara As PCI8606_PARA_AD) As Integer
 
-    Declare Function PCI8606_StartDeviceDmaAD Lib "PCI8606" (ByVal DeviceLgcID As IntPtr) As Integer
+    Declare Function PCI8606_StartDeviceDmaAD Lib "PCI8606" (ByVal hDevice As IntPtr) As Integer
 
-    Declare Function PCI8606_GetDevStatusDmaAD Lib "PCI8606" (ByVal DeviceLgcID As IntPtr, ByRef pDMAStatus As PCI8606_STATUS_DMA) As Integer
+    Declare Function PCI8606_GetDevStatusDmaAD Lib "PCI8606" (ByVal hDevice As IntPtr, ByRef pDMAStatus As PCI8606_STATUS_DMA) As Integer
 
-    Declare Function PCI8606_SetDevStatusDmaAD Lib "PCI8606" (ByVal DeviceLgcID As IntPtr, ByVal iClrBufferID As Integer) As Integer
+    Declare Function PCI8606_SetDevStatusDmaAD Lib "PCI8606" (ByVal hDevice As IntPtr, ByVal iClrBufferID As Integer) As Integer
 
-    Declare Function PCI8606_StopDeviceDmaAD Lib "PCI8606" (ByVal DeviceLgcID As IntPtr) As Integer
+    Declare Function PCI8606_StopDeviceDmaAD Lib "PCI8606" (ByVal hDevice As IntPtr) As Integer
 
-    Declare Function PCI8606_ReleaseDeviceDmaAD Lib "PCI8606" (ByVal DeviceLgcID As IntPtr) As Integer
+    Declare Function PCI8606_ReleaseDeviceDmaAD Lib "PCI8606" (ByVal hDevice As IntPtr) As Integer
 
-    Declare Function PCI8606_SaveParaAD Lib "PCI8606" (ByVal DeviceLgcID As IntPtr, ByRef pADPara As PCI8606_PARA_AD) As Integer
+    Declare Function PCI8606_SaveParaAD Lib "PCI8606" (ByVal hDevice As IntPtr, ByRef pADPara As PCI8606_PARA_AD) As Integer
 
-    Declare Function PCI8606_LoadParaAD Lib "PCI8606" (ByVal DeviceLgcID As IntPtr, ByRef pADPara As PCI8606_PARA_AD) As Integer
+    Declare Function PCI8606_LoadParaAD Lib "PCI8606" (ByVal hDevice As IntPtr, ByRef pADPara As PCI8606_PARA_AD) As Integer
 
-    Declare Function PCI8606_ResetParaAD Lib "PCI8606" (ByVal DeviceLgcID As IntPtr, ByRef pADPara As PCI8606_PARA_AD) As Integer
+    Declare Function PCI8606_ResetParaAD Lib "PCI8606" (ByVal hDevice As IntPtr, ByRef pADPara As PCI8606_PARA_AD) As Integer
 
 
     '=================================================================================================================================
@@ -359,34 +359,34 @@ Module PCI8606
 #Region "Couner Timer Subsystem Operate Function Declaration"
     '==============================================================================================================================================================
 
-    Declare Function PCI8606_InitDeviceCNT Lib "PCI8606" (ByVal DeviceLgcID As IntPtr, ByRef pCNTPara As PCI8606_PARA_CNT) As Integer
+    Declare Function PCI8606_InitDeviceCNT Lib "PCI8606" (ByVal hDevice As IntPtr, ByRef pCNTPara As PCI8606_PARA_CNT) As Integer
 
     ''' <summary>
     ''' The result is UInteger, unlike most functions here, so it is never negative and a check for
     ''' less than zero never fires.
     ''' </summary>
-    Declare Function PCI8606_SetLCLKFreqCNT Lib "PCI8606" (ByVal DeviceLgcID As IntPtr, ByVal Frequency As Double) As UInteger
+    Declare Function PCI8606_SetLCLKFreqCNT Lib "PCI8606" (ByVal hDevice As IntPtr, ByVal Frequency As Double) As UInteger
 
-    Declare Function PCI8606_SetDeviceCNT Lib "PCI8606" (ByVal DeviceLgcID As IntPtr, ByVal CNTVal As UInteger, ByVal WidthVal As UInteger) As Integer
+    Declare Function PCI8606_SetDeviceCNT Lib "PCI8606" (ByVal hDevice As IntPtr, ByVal CNTVal As UInteger, ByVal WidthVal As UInteger) As Integer
 
     ''' <summary>
     ''' The function result and both ByRef outputs are UInteger. Assigning them to Integer under
     ''' Option Strict needs an explicit conversion, and that conversion overflows above 2147483647.
     ''' </summary>
-    Declare Function PCI8606_GetDeviceCNT Lib "PCI8606" (ByVal DeviceLgcID As IntPtr, ByRef pCNTVal As UInteger, ByRef pWidthVal As UInteger) As UInteger
+    Declare Function PCI8606_GetDeviceCNT Lib "PCI8606" (ByVal hDevice As IntPtr, ByRef pCNTVal As UInteger, ByRef pWidthVal As UInteger) As UInteger
 
     ''' <summary>
     ''' Boolean parameters use the default 4-byte Win32 BOOL marshaling, so any nonzero value
     ''' written by the native side reads as True.
     ''' </summary>
-    Declare Function PCI8606_GetDevStatusCNT Lib "PCI8606" (ByVal DeviceLgcID As IntPtr, ByRef bOverflow As Boolean, ByRef bBufferRefresh As Boolean, ByRef bBufferLost As Boolean) As Integer
+    Declare Function PCI8606_GetDevStatusCNT Lib "PCI8606" (ByVal hDevice As IntPtr, ByRef bOverflow As Boolean, ByRef bBufferRefresh As Boolean, ByRef bBufferLost As Boolean) As Integer
 
     ''' <summary>
     ''' The three flags go out as 4-byte BOOL values, with True sent as 1 and False as 0.
     ''' </summary>
-    Declare Function PCI8606_ClrDevStatusCNT Lib "PCI8606" (ByVal DeviceLgcID As IntPtr, ByVal bClrOverflow As Boolean, ByVal bClrBufferRefresh As Boolean, ByVal bClrBufferLost As Boolean) As Integer
+    Declare Function PCI8606_ClrDevStatusCNT Lib "PCI8606" (ByVal hDevice As IntPtr, ByVal bClrOverflow As Boolean, ByVal bClrBufferRefresh As Boolean, ByVal bClrBufferLost As Boolean) As Integer
 
-    Declare Function PCI8606_ReleaseDeviceCNT Lib "PCI8606" (ByVal DeviceLgcID As IntPtr) As Integer
+    Declare Function PCI8606_ReleaseDeviceCNT Lib "PCI8606" (ByVal hDevice As IntPtr) As Integer
 
 
     '==============================================================================================================================
@@ -398,11 +398,11 @@ Module PCI8606
 #Region "IO Channel Operate Function Declaration"
     '=============================================================================================================================================================
 
-    Declare Function PCI8606_GetDeviceDI Lib "PCI8606" (ByVal DeviceLgcID As IntPtr, ByRef bDISts As Byte) As Integer
+    Declare Function PCI8606_GetDeviceDI Lib "PCI8606" (ByVal hDevice As IntPtr, ByRef bDISts As Byte) As Integer
 
-    Declare Function PCI8606_SetDeviceDO Lib "PCI8606" (ByVal DeviceLgcID As IntPtr, ByRef bDOSts As Byte) As Integer
+    Declare Function PCI8606_SetDeviceDO Lib "PCI8606" (ByVal hDevice As IntPtr, ByRef bDOSts As Byte) As Integer
 
-    Declare Function PCI8606_RetDeviceDO Lib "PCI8606" (ByVal DeviceLgcID As IntPtr, ByRef bDOSts As Byte) As Integer
+    Declare Function PCI8606_RetDeviceDO Lib "PCI8606" (ByVal hDevice As IntPtr, ByRef bDOSts As Byte) As Integer
 
 
     '==========================================================================================================================================================
