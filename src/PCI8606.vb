@@ -123,15 +123,15 @@ Module PCI8606
 #Region "Structure/Union Definition"
     '================================
 
+    ''' <summary>
+    ''' The 13 Integer fields make a 52-byte block passed by reference, so their order and count
+    ''' must stay as declared. A new structure has all fields zero, and zero equals
+    ''' PCI8606_ADMODE_SEQUENCE, PCI8606_INPUT_N10000_P10000mV, PCI8606_TRIGMODE_SOFT,
+    ''' PCI8606_TRIGTYPE_EDGE, PCI8606_TRIGDIR_NEGATIVE, PCI8606_CLOCKSRC_IN and
+    ''' PCI8606_CLOCKOUT_DISABLE.
+    ''' </summary>
     <StructLayout(LayoutKind.Sequential)> _
     Structure PCI8606_PARA_AD
-        ''' <summary>
-        ''' The 13 Integer fields make a 52-byte block passed by reference, so their order and count
-        ''' must stay as declared. A new structure has all fields zero, and zero equals
-        ''' PCI8606_ADMODE_SEQUENCE, PCI8606_INPUT_N10000_P10000mV, PCI8606_TRIGMODE_SOFT,
-        ''' PCI8606_TRIGTYPE_EDGE, PCI8606_TRIGDIR_NEGATIVE, PCI8606_CLOCKSRC_IN and
-        ''' PCI8606_CLOCKOUT_DISABLE.
-        ''' </summary>
         Dim ADMode As Integer '// AD operate mode (seq pci_8606_Sequence or group pci_8606_GROUP)
         Dim FirstChannel As Integer '// first channel
         Dim LastChannel As Integer '// last channel
