@@ -282,11 +282,13 @@ static uint16_t sample(int channel, int range)
     return code < 0 ? 0 : code > 4095 ? 4095 : (uint16_t)code;
 }
 
-/* Word i since Start, scanning FirstChannel to LastChannel in turn. */
-static uint16_t scan_sample(const AD *a, int64_t i)
+/* The codes of the scanned channels, FirstChannel to LastChannel, read once per look at the card;
+ * word i since Start is codes[i % n]. Returns n. */
+static int scan_codes(const AD *a, uint16_t codes[8])
 {
-    int n = a->para.LastChannel - a->para.FirstChannel + 1;
-    return sample(a->para.FirstChannel + (int)(i % n), a->para.InputRange);
+    int i, n = a->para.LastChannel - a->para.FirstChannel + 1;
+    for (i = 0; i < n; i++) codes[i] = sample(a->para.FirstChannel + i, a->para.InputRange);
+    return n;
 }
 
 static void start_ad(AD *a)
@@ -302,15 +304,19 @@ static void start_ad(AD *a)
 static int64_t advance(AD *a, int to_fifo)
 {
     int64_t due, i;
+    uint16_t codes[8];
+    int n;
     if (!a->running || !a->triggered) return 0;
     due = (int64_t)((now() - a->t0) * a->para.Frequency) - a->produced;
     a->produced += due;
-    for (i = 0; to_fifo && i < due; i++, a->scan++) {
+    if (!to_fifo || due <= 0) return due;
+    n = scan_codes(a, codes);
+    for (i = 0; i < due; i++, a->scan++) {
         if (a->count == FIFO_WORDS) {
             a->static_overflow = 1;
             continue;
         }
-        a->fifo[(a->head + a->count++) % FIFO_WORDS] = scan_sample(a, a->scan);
+        a->fifo[(a->head + a->count++) % FIFO_WORDS] = codes[a->scan % n];
     }
     return due;
 }
@@ -437,10 +443,12 @@ static void dma_update(DMA *d)
 {
     int seg, e = event_index(d->event);
     int64_t due = advance(&d->ad, 0), at;
+    uint16_t codes[8];
+    int n = scan_codes(&d->ad, codes);
     for (; due > 0; due--, d->words++) {
         at = d->words % ((int64_t)d->seg_count * d->seg_size);
         if (at < d->buf_words)
-            d->buf[at] = (int16_t)scan_sample(&d->ad, d->words);
+            d->buf[at] = (int16_t)codes[d->words % n];
     }
     for (; d->segs_done < d->words / d->seg_size; d->segs_done++) {
         seg = (int)(d->segs_done % d->seg_count);
